@@ -1,6 +1,7 @@
 Imports System.IO.Ports
 
 Public Module modScanner
+    Const CR As Char = gcom_CR
 
     ''' <summary>
     ''' The numeric value is what Shoot sends after [DE0.
@@ -589,6 +590,34 @@ Public Module modScanner
             Else
                 Return True
             End If
+        End Function
+
+        ''' <summary>
+        ''' Reads back the edge areas with [F42. Each reply line is a[0] to a[6]: x, y, width,
+        ''' height, direction, the number of areas and the area's own number.
+        ''' </summary>
+        Public Function ReadEdgeArea(ByRef area() As Rectangle, ByRef dir() As Direction) As Boolean
+            Dim replyStr As String
+            Dim separatedStr() As String
+
+            area = Nothing
+            dir = Nothing
+
+            Send("[F42")
+            replyStr = ReadS(2100, 30, "", 0, True)
+            If replyStr = Nothing OrElse replyStr Like "*NG*" Then Return False
+
+            For Each line As String In replyStr.Trim({CR}).Split(CR)
+                separatedStr = Split(line, ",")
+                If area Is Nothing Then
+                    ReDim area(CInt(separatedStr(5)) - 1)
+                    ReDim dir(CInt(separatedStr(5)) - 1)
+                End If
+                area(CInt(separatedStr(6))) = New Rectangle(separatedStr(0), separatedStr(1), separatedStr(2), separatedStr(3))
+                dir(CInt(separatedStr(6))) = CInt(separatedStr(4))
+            Next
+
+            Return True
         End Function
 
 #End Region
@@ -1564,6 +1593,46 @@ Public Module modScanner
                 End If
             End Set
         End Property
+
+        ''' <summary>
+        ''' Sends [DE2 with the mode. Each reply line is one image, its fields comma-separated in
+        ''' the order DE2Param declares them, with Size, ShotArea and Binning spread over their
+        ''' parts and the flags as 0 or 1.
+        ''' </summary>
+        Public Function GetDE2(ByVal mode As Integer, ByRef params() As DE2Param, Optional ByRef allData As String = "") As Boolean
+            Dim lines() As String
+            Dim f() As String
+
+            params = Nothing
+            Send("[DE2" & QQ(mode, 1))
+            allData = ReadS(2100, 30)
+            If allData = Nothing Then Return False
+
+            lines = allData.Trim({CR}).Split(CR)
+            ReDim params(UBound(lines))
+            For i As Integer = 0 To UBound(lines)
+                f = Split(lines(i), ",")
+                With params(i)
+                    .ImageNumber = CInt(f(0))
+                    .Owner = CInt(f(1))
+                    .Inverse = (f(2) = "1")
+                    .Index = CInt(f(3))
+                    .Quality = f(4)
+                    .Size = New Size(f(5), f(6))
+                    .ShotArea = New Rectangle(f(7), f(8), f(9), f(10))
+                    .Binning = New Size(f(11), f(12))
+                    .FlipHorizontal = (f(13) = "1")
+                    .FlipVertical = (f(14) = "1")
+                    .GainAnalog = CDec(f(15))
+                    .GainDigital = CDec(f(16))
+                    .Integration = CInt(f(17))
+                    .Flash = CInt(f(18))
+                    .Brightness = CInt(f(19))
+                    .BriProduct = CInt(f(20))
+                End With
+            Next
+            Return True
+        End Function
 
         Public Function GetDE2(ByVal mode As Integer, ByRef rtnParam As DE2Param, Optional ByRef allData As String = "") As Boolean
             Dim params() As DE2Param = Nothing
