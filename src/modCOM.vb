@@ -237,8 +237,9 @@ Module modCOM
         '看每种机型在厂家默认的状态下配对,如果不是最大速度,自动增速
         Const POTOTYPE_MAXB As Integer = 115200
 
-        ' True only for a non-USB port that is not already at 115200.
-        If frmMain.CurrentComSetting.FlgIsUSBCOM = False AndAlso objPort.BaudRate <> POTOTYPE_MAXB Then
+        ' True only for a non-USB port that is not already at 115200. The open main window is read,
+        ' since frmMain's default instance is another form on a worker thread.
+        If CType(Application.OpenForms("frmMain"), frmMain).CurrentComSetting.FlgIsUSBCOM = False AndAlso objPort.BaudRate <> POTOTYPE_MAXB Then
 
             Return True
         End If
