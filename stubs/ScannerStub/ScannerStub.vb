@@ -10,7 +10,7 @@ Imports System.Drawing.Imaging
 Imports System.IO
 Imports System.Runtime.InteropServices
 
-Module ScannerStub
+Public Module ScannerStub
     Const VERSION As String = "BA01J08"
     Const MODE_CHECK As String = "[ED8"
     Const ESC As Byte = 27, CR As Byte = 13, ACK As Byte = 6, NAK As Byte = 21, ETB As Byte = 23
@@ -42,18 +42,8 @@ Module ScannerStub
     Sub Main(ByVal args() As String)
         LoadPicture(args(0))
         Dim link As String = "COM" & If(args.Length > 1, args(1), "1")
-        master = posix_openpt(&H102)                  ' O_RDWR | O_NOCTTY
-        grantpt(master)
-        unlockpt(master)
-        Dim slavePath As String = Marshal.PtrToStringAnsi(ptsname(master))
-        Dim slave As Integer = open(slavePath, &H102)  ' held, so the program can close and reopen
-        Dim termios(255) As Byte
-        tcgetattr(slave, termios)
-        cfmakeraw(termios)
-        tcsetattr(slave, 0, termios)
-        File.Delete(link)
-        symlink(slavePath, link)
-        Console.WriteLine("ready " & link & " " & slavePath)
+        master = OpenLine(link)
+        Console.WriteLine("ready " & link)
 
         Dim line As New List(Of Byte)
         Dim inCommand As Boolean = False
@@ -80,6 +70,25 @@ Module ScannerStub
             End If
         Loop
     End Sub
+
+    ''' <summary>
+    ''' Opens a pseudo-terminal, keeps its slave end open in raw mode, so that the program can
+    ''' close and reopen the port, links link to the slave and returns the master.
+    ''' </summary>
+    Public Function OpenLine(ByVal link As String) As Integer
+        Dim fd As Integer = posix_openpt(&H102)        ' O_RDWR | O_NOCTTY
+        grantpt(fd)
+        unlockpt(fd)
+        Dim slavePath As String = Marshal.PtrToStringAnsi(ptsname(fd))
+        Dim slave As Integer = open(slavePath, &H102)
+        Dim termios(255) As Byte
+        tcgetattr(slave, termios)
+        cfmakeraw(termios)
+        tcsetattr(slave, 0, termios)
+        File.Delete(link)
+        symlink(slavePath, link)
+        Return fd
+    End Function
 
     Private Sub LoadPicture(ByVal path As String)
         Using bmp As New Bitmap(path)
@@ -199,7 +208,7 @@ Module ScannerStub
     ''' '!', the line number in 2 bytes and the body length in 4, the body, then the checksum in 2
     ''' bytes and CR. The checksum adds each body byte times its 1-based position, modulo 65536.
     ''' </summary>
-    Private Function MakeRecord(ByVal lineNumber As Integer, ByVal body() As Byte) As Byte()
+    Public Function MakeRecord(ByVal lineNumber As Integer, ByVal body() As Byte) As Byte()
         Dim rec(7 + body.Length + 3 - 1) As Byte
         rec(0) = AscW("!"c)
         PutNumber(rec, 1, 2, lineNumber)
@@ -214,7 +223,7 @@ Module ScannerStub
         Return rec
     End Function
 
-    Private Sub PutNumber(ByVal buf() As Byte, ByVal index As Integer, ByVal length As Integer, ByVal value As Integer)
+    Public Sub PutNumber(ByVal buf() As Byte, ByVal index As Integer, ByVal length As Integer, ByVal value As Integer)
         For i As Integer = length - 1 To 0 Step -1
             buf(index + i) = CByte(value And &HFF)
             value >>= 8
