@@ -63,28 +63,17 @@ Public Class FakeLine
     End Sub
 
     Private Sub Serve(ByVal answer As Func(Of String, Byte()))
-        Dim line As String = Nothing
-        Dim buf(0) As Byte
-        Do While read(fd, buf, New IntPtr(1)).ToInt32() = 1
-            Dim b As Integer = buf(0)
-            Dim got As String = Nothing
-            If b = 27 Then
-                line = ""
-            ElseIf line IsNot Nothing AndAlso b = 13 Then
-                got = line
-                line = Nothing
-            ElseIf line IsNot Nothing Then
-                line &= ChrW(b)
-            ElseIf b = 6 OrElse b = 21 OrElse b = 23 Then
-                got = ChrW(b)
-            End If
-            If got Is Nothing Then Continue Do
-            SyncLock Received
-                Received.Add(got)
-            End SyncLock
-            Dim reply() As Byte = answer(got)
-            If reply IsNot Nothing Then write(fd, reply, New IntPtr(reply.Length))
-        Loop
+        Try
+            Do
+                Dim got As String = NextToken(fd)
+                SyncLock Received
+                    Received.Add(got)
+                End SyncLock
+                Dim reply() As Byte = answer(got)
+                If reply IsNot Nothing Then Send(fd, reply)
+            Loop
+        Catch ex As IOException
+        End Try
     End Sub
 
     Public Function Count(ByVal what As String) As Integer

@@ -29,7 +29,6 @@ Public Module ScannerStub
     Declare Function write Lib "libc" (ByVal fd As Integer, ByVal buf() As Byte, ByVal count As IntPtr) As IntPtr
 
     Private master As Integer
-    Private inBuf(4095) As Byte, inLength As Integer, inPos As Integer
     ' Full-size gray levels of the picture, row by row.
     Private gray(,) As Byte
     Private factoryMode As Boolean
@@ -45,28 +44,20 @@ Public Module ScannerStub
         master = OpenLine(link)
         Console.WriteLine("ready " & link)
 
-        Dim line As New List(Of Byte)
-        Dim inCommand As Boolean = False
         Do
-            Dim b As Byte = NextByte()
-            If inCommand Then
-                If b = CR Then
-                    inCommand = False
-                    Handle(System.Text.Encoding.ASCII.GetString(line.ToArray()))
-                Else
-                    line.Add(b)
+            Dim token As String = NextToken(master)
+            If token = ChrW(ACK) Then
+                SendNextRecord()
+            ElseIf token = ChrW(NAK) Then
+                If nextRecord > 0 Then
+                    Console.WriteLine("NAK")
+                    nextRecord -= 1
+                    SendNextRecord()
                 End If
-            ElseIf b = ESC Then
-                inCommand = True
-                line.Clear()
-            ElseIf b = ACK Then
-                SendNextRecord()
-            ElseIf b = NAK AndAlso nextRecord > 0 Then
-                Console.WriteLine("NAK")
-                nextRecord -= 1
-                SendNextRecord()
-            ElseIf b = ETB Then
+            ElseIf token = ChrW(ETB) Then
                 records.Clear()
+            Else
+                Handle(token)
             End If
         Loop
     End Sub
@@ -133,7 +124,7 @@ Public Module ScannerStub
     End Sub
 
     Private Sub Reply(ByVal answer As String)
-        Send(System.Text.Encoding.ASCII.GetBytes(answer & ChrW(CR)))
+        Send(master, System.Text.Encoding.ASCII.GetBytes(answer & ChrW(CR)))
     End Sub
 
     ''' <summary>
@@ -232,25 +223,36 @@ Public Module ScannerStub
 
     Private Sub SendNextRecord()
         If nextRecord >= records.Count Then Return
-        Send(records(nextRecord))
+        Send(master, records(nextRecord))
         nextRecord += 1
     End Sub
 
-    Private Sub Send(ByVal bytes() As Byte)
+    Public Sub Send(ByVal fd As Integer, ByVal bytes() As Byte)
         Do While bytes.Length > 0
-            Dim n As Integer = write(master, bytes, New IntPtr(bytes.Length)).ToInt32()
+            Dim n As Integer = write(fd, bytes, New IntPtr(bytes.Length)).ToInt32()
             If n < 0 Then Throw New IOException("write to the pseudo-terminal failed")
             bytes = bytes.Skip(n).ToArray()
         Loop
     End Sub
 
-    Private Function NextByte() As Byte
-        Do While inPos >= inLength
-            inLength = read(master, inBuf, New IntPtr(inBuf.Length)).ToInt32()
-            If inLength < 0 Then Throw New IOException("read from the pseudo-terminal failed")
-            inPos = 0
+    ''' <summary>
+    ''' Reads the next command from the line, without its ESC and CR, or an ACK, NAK or ETB that
+    ''' stands alone. Other bytes outside a command are skipped.
+    ''' </summary>
+    Public Function NextToken(ByVal fd As Integer) As String
+        Dim line As String = Nothing
+        Dim buf(0) As Byte
+        Do
+            If read(fd, buf, New IntPtr(1)).ToInt32() <> 1 Then Throw New IOException("read from the pseudo-terminal failed")
+            Dim b As Byte = buf(0)
+            If b = ESC Then
+                line = ""
+            ElseIf line IsNot Nothing Then
+                If b = CR Then Return line
+                line &= ChrW(b)
+            ElseIf b = ACK OrElse b = NAK OrElse b = ETB Then
+                Return ChrW(b)
+            End If
         Loop
-        inPos += 1
-        Return inBuf(inPos - 1)
     End Function
 End Module
