@@ -364,7 +364,6 @@ Public Class frmMain
 
     Private Sub frmMain_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles MyBase.FormClosed
         Me.Dispose(True)
-        Application.DoEvents()
         Application.ExitThread()
         Application.Exit()
     End Sub

@@ -60,6 +60,34 @@ Public Class JobTests
         Assert.Equal({75, 1}, {img.JpegQuality, img.SubSample})
     End Sub
 
+    ''' <summary>
+    ''' Starts the program as its Main does, on a thread of its own, cancels Port Config and closes
+    ''' the main window; the program must then end.
+    ''' </summary>
+    <Fact>
+    Public Sub ClosingTheMainWindowEndsTheProgram()
+        Dim program As New Threading.Thread(
+            Sub()
+                Dim tm As New Timer With {.Interval = 50}, answered As Boolean = False
+                AddHandler tm.Tick, Sub()
+                                        Dim port As ComSetting = Application.OpenForms.OfType(Of ComSetting)().FirstOrDefault()
+                                        If port IsNot Nothing Then
+                                            answered = True
+                                            port.Cancel_Button.PerformClick()
+                                        ElseIf answered Then
+                                            tm.Dispose()
+                                            Main.Close()
+                                        End If
+                                    End Sub
+                tm.Start()
+                Dim app As New Global.ContinuousShootTest.My.MyApplication()
+                app.Run({})
+            End Sub) With {.IsBackground = True}
+        program.SetApartmentState(Threading.ApartmentState.STA)
+        program.Start()
+        Assert.True(program.Join(20000), "the program still runs")
+    End Sub
+
     <Fact>
     Public Sub PortConfigShowsTheSettingsSavesThemOnOkAndKeepsThemOnCancel()
         Dim saved As New iPortSettings
