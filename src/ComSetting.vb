@@ -6,10 +6,15 @@ Public Class ComSetting
     Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
         ' Parity and handshake are cast from the list index, so the item order must match the enum
         ' values. Stop bits are cast from the item text, where "1" and "2" equal StopBits.One and
-        ' Two. The COM box is editable, so CInt throws on typed text that is not a number.
+        ' Two. The COM box is editable, so typed text that is not a number keeps the dialog open.
+        Dim comNumber As Integer
+        If Not Integer.TryParse(cboCOMNum.Text, comNumber) Then
+            MsgBox(Bi("COM番号を数字で入力してください", "Enter the COM number as a number!"), MsgBoxStyle.Exclamation)
+            Exit Sub
+        End If
         frmMain.CurrentComSetting.SetValues( _
         rbtUSBCOM.Checked, _
-        CInt(cboCOMNum.Text), _
+        comNumber, _
         CInt(cboBaudrate.SelectedItem), _
         CInt(cboDataBits.SelectedItem), _
         CType(CInt(cboStopBits.SelectedItem), System.IO.Ports.StopBits), _

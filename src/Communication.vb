@@ -93,12 +93,18 @@ Public Module Communication
                 If previousReadBufferLength > 0 Then
                     ' ２バイト文字の途中で取得した場合を考慮する.
                     Dim lastByte As Byte = readBuffer(previousReadBufferLength - 1)
-                    ' 最後の１バイトだけ取り出して、それがint型で129から159（16進数で81から9F）または、
-                    ' 224から252（16進数でE0からFC）の範囲だったら２バイト文字の最初の１バイトが来ていると判断する
+                    ' A byte from 129 to 159 (&H81-&H9F) or 224 to 252 (&HE0-&HFC) starts a two-byte
+                    ' character unless it is itself the second byte of one, so the bytes are walked
+                    ' from the start, and the last byte is held when it starts a character.
                     Dim additionalByteLength As Integer = 0
-                    If ((lastByte >= &H81 And lastByte <= &H9F) Or (lastByte >= &HE0 And lastByte <= &HFC)) Then
-                        additionalByteLength = 1
-                    End If
+                    For i As Integer = 0 To previousReadBufferLength - 1
+                        Dim b As Byte = readBuffer(i)
+                        If additionalByteLength = 0 AndAlso ((b >= &H81 And b <= &H9F) Or (b >= &HE0 And b <= &HFC)) Then
+                            additionalByteLength = 1
+                        Else
+                            additionalByteLength = 0
+                        End If
+                    Next
 
                     ' Decodes all but a held lead byte. For example, 10 bytes ending in &H82
                     ' decode 9 and keep 1.
@@ -180,6 +186,7 @@ Public Module Communication
         ''' </summary>
         Private Sub AppendMessage(ByVal mes As String)
             With Me.RTextReadData
+                .SelectionStart = .TextLength
                 .SelectionColor = RichTextColor
                 .SelectedText = mes
                 .SelectionStart = .TextLength
@@ -249,6 +256,7 @@ Public Module Communication
                         End If
 
 
+                        If point >= rb.Length Then ReDim Preserve rb(UBound(rb) * 2)
                         length = Me.Port.Read(rb, point, rb.Length - point)
                         point = point + length
                         ' The whole accumulated buffer is decoded each pass so that a keyword

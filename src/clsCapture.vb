@@ -169,7 +169,7 @@ MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
             Dim ret As Integer = -64 ''コマンドの復帰コードは0x0以外に
             If Me.ShootOption.Flg_GetR3BufferImgData Then
                 ' The buffer must hold the whole image, because the loop reads until the count
-                ' reaches the ImagePixel length.
+                ' reaches the 263 header bytes plus the ImagePixel length.
                 ReDim Me.ReadBuffer((Me.ShootOption.ShootArea.Width * Me.ShootOption.ShootArea.Height) + 4096)
                 Me.TimeOutValue = 8000
                 ret = GetR3BufferImgData()
@@ -248,6 +248,10 @@ MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
         If Me.DisableCotrolsDuringShooting Is Nothing Then Exit Sub
         For Each cntrl As Control In Me.DisableCotrolsDuringShooting
             cntrl.Enabled = bool
+        Next
+        If Me.EnableCotrolsDuringShooting Is Nothing Then Exit Sub
+        For Each cntrl As Control In Me.EnableCotrolsDuringShooting
+            cntrl.Enabled = Not bool
         Next
     End Sub
     ''' <summary>
@@ -555,7 +559,10 @@ MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
         Do
             If gFlg_Cancel OrElse Me.Flg_CancelShoot Then Return (1)
             If Me.Flg_CaptureTimeOut Then Return -11
-            If Me.ShootPort.BytesToRead > 0 Then Me.TryReadBuffer(Me.ReadBuffer, Me.PreviousReadBufferLength)
+            If Me.ShootPort.BytesToRead > 0 Then
+                Me.TryReadBuffer(Me.ReadBuffer, Me.PreviousReadBufferLength)
+                Call TimerStart()
+            End If
             ''if there is data, read out while the amount of the data is slightly less than one 1/20 of the amount of bytes from the image in the buffer.
             If counter > 40000 AndAlso counter Mod 40000 = 0 Then
                 ''50000バイトずつエコー画面にイメージ表示
@@ -567,13 +574,13 @@ MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                 Application.DoEvents()
             End If
             counter += 1
-        Loop While Me.PreviousReadBufferLength < Me.ImagePixel.Length
+        Loop While Me.PreviousReadBufferLength < LINE_HEADHER_LENGTH + IMAGE_INFO_LENGTH + Me.ImagePixel.Length
 
         ''TimerStop
         TimerStop()
 
         ''attach the rest of the image.
-        Array.ConstrainedCopy(Me.ReadBuffer, LINE_HEADHER_LENGTH + IMAGE_INFO_LENGTH + imgpixelLength, Me.ImagePixel, imgpixelLength, imageSize - IMAGE_INFO_LENGTH - imgpixelLength)
+        Array.ConstrainedCopy(Me.ReadBuffer, LINE_HEADHER_LENGTH + IMAGE_INFO_LENGTH + imgpixelLength, Me.ImagePixel, imgpixelLength, imageSize - imgpixelLength)
         ''Create image
         Me.MakeImageBitmap(Me.ShotImage, Me.ImagePixel)
         Call Me.PicShow_SetImageData(Me.ShotImage)
@@ -664,17 +671,22 @@ MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
         ''JPG
         Dim NewStream As New System.IO.MemoryStream
         NewStream.Write(PixelData, 0, PixelData.Length)
-        refImage = New Bitmap(Bitmap.FromStream(NewStream))
+        Using decoded As Image = Bitmap.FromStream(NewStream)
+            refImage = New Bitmap(decoded)
+        End Using
         NewStream.Close()
     End Sub
 
     Delegate Sub PicShow_Delegate(ByRef objImg As Image)
     Private dlg As PicShow_Delegate = New PicShow_Delegate(AddressOf PicShow_SetImageData2)
     Private Sub PicShow_SetImageData(ByRef objImg As Image)
+        If Me.REF_DisplayPictureBox Is Nothing Then Exit Sub
         Me.REF_DisplayPictureBox.Invoke(Me.dlg, New Object() {objImg})
     End Sub
     Private Sub PicShow_SetImageData2(ByRef objImg As Image)
         If Me.REF_DisplayPictureBox Is Nothing Then Exit Sub
+        ' A copy is turned, so ShotImage keeps its size and the next refresh does not turn it again.
+        If Me.RotateType <> RotateFlipType.RotateNoneFlipNone Then objImg = objImg.Clone()
         objImg.RotateFlip(Me.RotateType)
         Me.REF_DisplayPictureBox.Image = objImg
         Me.REF_DisplayPictureBox.Refresh()
@@ -744,9 +756,9 @@ MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
     ''' </summary>
     Public Sub SaveBinary(ByVal fileName As String)
         Try
-            Dim fileStrem As New System.IO.FileStream(fileName, System.IO.FileMode.Create, System.IO.FileAccess.Write)
-            fileStrem.Write(Me.ImagePixel, 0, Me.ImagePixel.Length)
-            fileStrem.Close()
+            Using fileStrem As New System.IO.FileStream(fileName, System.IO.FileMode.Create, System.IO.FileAccess.Write)
+                fileStrem.Write(Me.ImagePixel, 0, Me.ImagePixel.Length)
+            End Using
         Catch ex As Exception
             MsgBox(ex.Message)
         End Try

@@ -5,6 +5,7 @@ Imports System.Configuration
 Public Class frmMain
     Public SC As New Scanner
     Private Cap As clsCapture
+    Private ShootThread As Thread
     Public CurrentComSetting As iPortSettings
     Public CurrentImageSettings As iImageSettings
     Private m_ComSettingOK_Pushed As Boolean = False
@@ -135,16 +136,16 @@ Public Class frmMain
         Next
         If chkContinuousShoot.Checked Then
             ' The loop runs on a worker thread so the UI keeps pumping while shots are taken.
-            Dim th As New Thread(AddressOf ContinuousShoot)
-            th.Start()
+            ShootThread = New Thread(AddressOf ContinuousShoot)
+            ShootThread.Start()
         Else
             ' Unchecking only tells the worker to stop. The button stays disabled, and messages
-            ' are pumped, until the worker's Finally closes the port, so shooting can't restart on
-            ' a port that is still open.
+            ' are pumped, until the worker has ended and its Finally has closed the port, so
+            ' shooting can't restart on a port that is still open or not yet opened.
             chkContinuousShoot.Enabled = False
             Do
                 Application.DoEvents()
-            Loop While (Cap.ShootPort.IsOpen)
+            Loop While (ShootThread.IsAlive)
             chkContinuousShoot.Enabled = True
             chkContinuousShoot.Select()
         End If

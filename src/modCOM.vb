@@ -257,7 +257,7 @@ Module modCOM
     ''' <remarks></remarks>
     Public Function COMRead(ByRef objPort As SerialPort, Optional ByVal numReadWait As Single = 100) As String
 
-        ' An upper bound of &H2000 gives 8193 bytes, and this buffer does not grow.
+        ' An upper bound of &H2000 gives 8193 bytes, doubled whenever it fills.
         Dim _abytBuff(&H2000) As Byte
         Dim _numReadBytes As Integer
         Dim _rtnString As String
@@ -282,6 +282,7 @@ Module modCOM
 
             End Try
 
+            If _numReadBytes >= _abytBuff.Length Then ReDim Preserve _abytBuff(UBound(_abytBuff) * 2)
             _rdSize = objPort.Read(_abytBuff, _numReadBytes, _abytBuff.Length - _numReadBytes)
             _numReadBytes += _rdSize
 
@@ -403,7 +404,8 @@ Module modCOM
                         Else
 
                             ' The whole buffer is decoded again after every chunk, so a keyword
-                            ' split across two reads is still found.
+                            ' split across two reads is still found. A full buffer is doubled first.
+                            If iCNT >= _rgbBuf.Length Then ReDim Preserve _rgbBuf(UBound(_rgbBuf) * 2)
                             result = objPort.Read(_rgbBuf, iCNT, _rgbBuf.Length - iCNT)
                             iCNT += result
                             resultString = System.Text.Encoding.GetEncoding("Shift_JIS").GetString(_rgbBuf, 0, iCNT)
@@ -502,6 +504,7 @@ Module modCOM
 
             Dim _rdSize As Integer
 
+            If _numReadBytes >= _abytBuff.Length Then ReDim Preserve _abytBuff(UBound(_abytBuff) * 2)
             _rdSize = objPort.Read(_abytBuff, _numReadBytes, _abytBuff.Length - _numReadBytes)
             _numReadBytes += _rdSize
 
@@ -546,6 +549,8 @@ Module modCOM
             ' digit sets a zero-padded width, e.g. QQ(7, 3) gives "Q0Q0Q7". Without it every
             ' character is used, so -5 gives "Q-Q5".
             numberText = Format(number, New String("0"c, digit))  ' この文字列の長さで0で埋める
+            ' The sign takes a place of its own, so QQ(-5, 2) gives "Q-Q0Q5".
+            If number < 0 Then digit += 1
         End If
 
         '数字ループ
@@ -591,14 +596,14 @@ Module modCOM
         Dim rtnString As String = ""
         For iPos = 0 To UBound(ar, 1)
 
-            If ar(iPos) <> Nothing Then
+            If ar(iPos) IsNot Nothing Then
                 rtnString = rtnString & ar(iPos).ToString & ","
             Else
                 rtnString = rtnString & ","
             End If
 
         Next iPos
-        Return Mid(rtnString, 1, rtnString.Length - 1)
+        Return Mid(rtnString, 1, Math.Max(rtnString.Length - 1, 0))
 
     End Function
     Public debugStart As Integer
@@ -735,8 +740,7 @@ Module modCOM
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function AutoSearchUSBCOMn() As Integer
-        ' If an exception occurs, the function returns 0, which AutoSelectCOM treats as a USB port
-        ' number.
+        ' If an exception occurs, the function returns -1, as when no USB scanner is listed.
         Try
             Dim iStart As Integer
             Dim p As New System.Diagnostics.ProcessStartInfo()
@@ -757,9 +761,11 @@ Module modCOM
                 ' child process.
                 s = .StandardOutput.ReadToEnd()
                 .WaitForExit()
+                .Dispose()
             End With
 
-            iStart = InStr(s, "Mivanix USB Barcode Reader") + InStr(s, "Mivanix USB Code Reader(2D)")
+            iStart = InStr(s, "Mivanix USB Barcode Reader")
+            If iStart = 0 Then iStart = InStr(s, "Mivanix USB Code Reader(2D)")
 
             ' iStart is 0 only when neither device name appears in the device list.
             Select Case iStart
@@ -781,6 +787,7 @@ Module modCOM
             '-1:没有USBCOM用RS232,1,2,3...:对应的COM#
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation)
+            AutoSearchUSBCOMn = -1
 
         End Try
 

@@ -388,7 +388,7 @@ Public Module modScanner
             Else
                 Send("[DE4" & QQ(7, 1) & QQ(0, 1))
             End If
-            Return Nothing
+            Return True
         End Function
 
         '---------------------------------------------------

@@ -94,9 +94,18 @@ Public Class JobTests
         saved.SetValues(True, 3, 19200, 7, IO.Ports.StopBits.Two, IO.Ports.Parity.Even, IO.Ports.Handshake.RequestToSend)
         Settings.PortSettingParams = saved
         Settings.Save()
-        Dim shown() As String = Nothing
+        Dim shown() As String = Nothing, keptOpen As Boolean = False
         Start(Sub(d)
                   shown = {d.rbtUSBCOM.Checked.ToString(), d.cboCOMNum.Text, d.cboBaudrate.Text, d.cboDataBits.Text, d.cboStopBits.Text, d.cboParity.Text, d.cboHandShake.Text}
+                  ' A COM number typed as text is told and leaves the dialog open; caught here, a
+                  ' failed conversion would stop the message loop with a dialog of its own.
+                  Dim told As Func(Of Boolean) = ExpectMessage()
+                  d.cboCOMNum.Text = "COM2"
+                  Try
+                      d.OK_Button.PerformClick()
+                      keptOpen = told() AndAlso d.Visible
+                  Catch ex As InvalidCastException
+                  End Try
                   d.rbtRS232C.Checked = True
                   d.cboCOMNum.Text = "2"
                   d.cboBaudrate.SelectedItem = "38400"
@@ -107,6 +116,7 @@ Public Class JobTests
                   d.OK_Button.PerformClick()
               End Sub, Sub(d) d.Cancel_Button.PerformClick())
         Assert.Equal({"True", "3", "19200", "7", "2", "Even", "RequestToSend"}, shown)
+        Assert.True(keptOpen)
 
         Dim chosen As New iPortSettings
         chosen.SetValues(False, 2, 38400, 8, IO.Ports.StopBits.One, IO.Ports.Parity.Odd, IO.Ports.Handshake.XOnXOff)

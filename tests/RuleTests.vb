@@ -1,7 +1,7 @@
 Imports System.Text
 Imports ScannerStub.ScannerStub
 
-' The rules that capture and the rate change rest on, over the test's own end of a line.
+' The rules that capture, the reads and the rate change rest on, over the test's own end of a line.
 Public Class RuleTests
     Implements IDisposable
 
@@ -23,6 +23,11 @@ Public Class RuleTests
         Assert.Equal("Q5Q0", QQ(50))
         Assert.Equal("Q0Q0Q7", QQ(7, 3))
         Assert.Equal("Q0Q0Q7", QQ("007"))
+    End Sub
+
+    <Fact>
+    Public Sub ArToStrWritesZeros()
+        Assert.Equal("1,0,2", ArToStr({1, 0, 2}))
     End Sub
 
     <Fact>
@@ -60,13 +65,47 @@ Public Class RuleTests
                             End Function)
     End Function
 
-    ''' <summary>One shot through clsCapture as frmMain's Continuous Shoot sets it up.</summary>
-    Private Shared Function Shoot(ByVal pb As PictureBox) As Boolean
-        Dim h As IntPtr = pb.Handle
+    ''' <summary>One shot through clsCapture as frmMain's Continuous Shoot sets it up, changed by setup.</summary>
+    Private Shared Function Shoot(ByVal pb As PictureBox, Optional ByVal setup As Action(Of clsCapture) = Nothing) As Boolean
+        Dim h As IntPtr = If(pb Is Nothing, IntPtr.Zero, pb.Handle)
         Dim cap As New clsCapture(OpenScanner().Port, New ShootOption(AREA_WVGA_FULL, 1, False, -1, -1, True, 50, 0), pb, 1.0F, Nothing, 99999)
         cap.ShootOption.Flg_IsDE1Command = True
+        If setup IsNot Nothing Then setup(cap)
         Return cap.Shoot()
     End Function
+
+    <Fact>
+    Public Sub AShotNeedsNoPictureBox()
+        Using line As FakeLine = PartTransfer(0), told As New MessageCloser()
+            Assert.True(Shoot(Nothing))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ATurnedShotIsTurnedOnceWhateverTheRefreshes()
+        Using line As FakeLine = PartTransfer(0)
+            Dim pb As New PictureBox
+            Assert.True(Shoot(pb, Sub(c)
+                                      c.RotateType = RotateFlipType.Rotate90FlipNone
+                                      c.IntervalLinesOfUpdates = 1
+                                  End Sub))
+            Assert.Equal({10, 20, 30, 40}, Enumerable.Range(0, 4).Select(Function(y) GrayOf(pb.Image)(y, 0)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ADirectBufferShotTakesAllThePixelsAfterTheHeader()
+        Dim pixels() As Integer = Enumerable.Range(0, 512).Select(Function(i) i Mod 251 + 1).ToArray()
+        Using line As New FakeLine(Function(got) If(got = "[DD0Q2Q7Q2", New Byte(262) {}.Concat(pixels.Select(Function(p) CByte(p))).ToArray(), Nothing))
+            Dim pb As New PictureBox
+            Assert.True(Shoot(pb, Sub(c)
+                                      c.ShootOption.ShootArea = New Rectangle(0, 0, 32, 16)
+                                      c.ShootOption.Flg_GetR3BufferImgData = True
+                                  End Sub))
+            Dim g(,) As Integer = GrayOf(pb.Image)
+            Assert.Equal(pixels, Enumerable.Range(0, 512).Select(Function(i) g(i \ 32, i Mod 32)))
+        End Using
+    End Sub
 
     <Fact>
     Public Sub ARecordWithABadChecksumIsAnsweredByNakAndTakenAgain()
@@ -100,6 +139,36 @@ Public Class RuleTests
                                 Return Nothing
                             End Function)
     End Function
+
+    ''' <summary>What read returns on a thread of its own, or Nothing if it still runs after 10 s.</summary>
+    Private Shared Function Within(ByVal read As Func(Of String)) As String
+        Dim result As String = Nothing
+        Dim th As New Threading.Thread(Sub() result = read()) With {.IsBackground = True}
+        th.Start()
+        th.Join(10000)
+        Return result
+    End Function
+
+    <Fact>
+    Public Sub RepliesLongerThanTheReadBufferAreReadWhole()
+        Dim reply As String = New String("A"c, 9000) & "END"
+        Using line As New FakeLine(Function(got) Encoding.ASCII.GetBytes(reply))
+            Dim sc As Scanner = OpenScanner()
+            sc.Send("Z1")
+            Assert.Equal(reply, Within(Function() COMRead(sc.Port)))
+            sc.Send("Z1")
+            Assert.Equal(reply, Within(Function() COMReadS(sc.Port, 2000, 30, "END")))
+            sc.Send("Z1")
+            Assert.Equal(reply, Within(Function() sc.ReadS(2000, 30, "END")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TargetBrightnessReportsItWasSet()
+        Using line As New FakeLine(Function(got) Nothing)
+            Assert.True(OpenScanner().SetTargetBrightness(100, 10))
+        End Using
+    End Sub
 
     <Theory>
     <InlineData("BA01J07", "U", "F", "[E9H", True)>
