@@ -89,7 +89,8 @@ Public Class RuleTests
                                       c.RotateType = RotateFlipType.Rotate90FlipNone
                                       c.IntervalLinesOfUpdates = 1
                                   End Sub))
-            Assert.Equal({10, 20, 30, 40}, Enumerable.Range(0, 4).Select(Function(y) GrayOf(pb.Image)(y, 0)))
+            Dim g(,) As Integer = GrayOf(pb.Image)
+            Assert.Equal({10, 20, 30, 40}, Enumerable.Range(0, 4).Select(Function(y) g(y, 0)))
         End Using
     End Sub
 
