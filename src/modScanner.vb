@@ -182,7 +182,7 @@ Public Module modScanner
                 .WriteTimeout = 5000
             End With
             ' The command head character is ESC (0x1B).
-            Me.CommandHeadChar = Chr(CInt(&H1B))
+            Me.CommandHeadChar = gcom_ESC
             Me.RichTextColor = System.Drawing.Color.Black
         End Sub
 
@@ -282,7 +282,7 @@ Public Module modScanner
         Public Function SetShootConditionObject(ByVal settingObject As SettingObject) As Boolean
             ' Owner code 9000 precedes the object number. True is returned without reading any
             ' reply.
-            Send("[DE5" & QQ(CInt(9000)) & QQ(CInt(settingObject), 2))
+            Send("[DE5" & QQ(9000) & QQ(settingObject, 2))
             Return True
         End Function
 
@@ -293,7 +293,7 @@ Public Module modScanner
         ' Code単位で指定
         '---------------------------------------------------
         Public Function SetFineConditionObject(ByVal settingObject As SettingObject) As Boolean
-            Send("[EAV" & QQ(CInt(0), 2) & QQ(CInt(settingObject), 4))
+            Send("[EAV" & QQ(0, 2) & QQ(settingObject, 4))
             Return True
         End Function
 
@@ -561,7 +561,7 @@ Public Module modScanner
                 ' SetEdgeArea sends five commands per area, so five acknowledgements are expected
                 ' per area. All areas are sent before the single read.
                 For cntr As Integer = 0 To 4
-                    checkStr += "OK, EdgeAreaSingle" & Chr(CInt(&HD))
+                    checkStr += "OK, EdgeAreaSingle" & CR
                 Next
             Next
 
@@ -726,7 +726,7 @@ Public Module modScanner
 
             ' A reply without a carriage return counts as no reply and yields an empty string,
             ' which ChangeFactory reports as ErrorNoResponse.
-            If versionString.Contains(Chr(CInt(&HD))) Then
+            If versionString.Contains(CR) Then
                 Return VersionToModeCheckMenuID(versionString)
             Else
                 Return ""
@@ -738,7 +738,7 @@ Public Module modScanner
 
             ' Only carriage returns are trimmed. Any other trailing character stays in the string
             ' and takes part in the comparison.
-            versionString = versionString.Trim({Chr(CInt(&HD))})
+            versionString = versionString.Trim({CR})
             ' String.Compare is culture-sensitive and returns a positive number only when the
             ' reply sorts after "BA01J07a". An equal reply, or "BA01J07" itself (a prefix sorts
             ' first), gets [E9H. "BA01J08" sorts after it and gets [ED8.
@@ -1245,7 +1245,7 @@ Public Module modScanner
             If replyStr Like "*OK*" Then
                 ' An example reply "OK,a=1.0000*10^0,b=6.0000*10^0" becomes "1.0000E0,6.0000E0",
                 ' giving rtnA 1 and rtnB 6. CSng follows the current culture's decimal separator.
-                separatedStr = replyStr.Trim({Chr(CInt(&HD))}).Replace("OK,a=", "").Replace("b=", "").Replace("*10^", "E").Split(",")
+                separatedStr = replyStr.Trim({CR}).Replace("OK,a=", "").Replace("b=", "").Replace("*10^", "E").Split(",")
                 rtnA = CSng(separatedStr(0))
                 rtnB = CSng(separatedStr(1))
                 Return True
@@ -1287,7 +1287,7 @@ Public Module modScanner
             replyStr = ReadS(2100, 30)
 
             If replyStr Like "*OK*" Then
-                separatedStr = replyStr.Trim({Chr(CInt(&HD))}).Replace("OK,a=", "").Replace("b=", "").Replace("*10^", "E").Split(",")
+                separatedStr = replyStr.Trim({CR}).Replace("OK,a=", "").Replace("b=", "").Replace("*10^", "E").Split(",")
                 rtnA = CSng(separatedStr(0))
                 rtnB = CSng(separatedStr(1)) '係数
                 ' rtnK is e raised to the second returned value. For example, 0.6931 gives rtnK of
@@ -1314,14 +1314,14 @@ Public Module modScanner
                 ' Each value carries its index. The expected reply gets one OK plus CR per value,
                 ' and all values are sent before anything is read.
                 Send("[F1U" + QQ(command) + QQ(cntr, 1) + QQ(value(cntr), 4))
-                replyStr += "OK" & Chr(CInt(&HD))
+                replyStr += "OK" & CR
             Next
 
             'レスポンス欄は馬鹿正直に指定数読み込んだあと、返信データが倍になってしまう模様
             len = 0
             replyStr = ReadS(300, 30, replyStr, len, True)
             ' A negative len after ReadS is treated as failure. Any other value counts as success.
-            Return IIf(len < 0, False, True)
+            Return len >= 0
         End Function
 #End Region
 
@@ -1343,7 +1343,7 @@ Public Module modScanner
             ' nearest integer, with halves going to even. A reply with neither OK nor NG returns
             ' the default False and leaves rtnY as it was.
             If replyStr Like "*OK*" Then
-                rtnY = CInt(replyStr.Trim({Chr(CInt(&HD))}).Replace("OK,y=", "").Replace("*10^", "E"))
+                rtnY = CInt(replyStr.Trim({CR}).Replace("OK,y=", "").Replace("*10^", "E"))
                 Return True
             ElseIf replyStr Like "*NG*" Then
                 Return False
@@ -1365,7 +1365,7 @@ Public Module modScanner
             ' Sub-code 5 is sent only when width is 65535 or more, always with 65535, and a sixth
             ' OK is then expected.
             If width >= 65535 Then '-1ならもっと大きい値でもOK...?
-                Send("[F1U" + QQ(929) + QQ(5, 1) + QQ(CInt(65535), 5))
+                Send("[F1U" + QQ(929) + QQ(5, 1) + QQ(65535, 5))
                 addReadStr += "OK" & CR
             End If
 
@@ -1377,7 +1377,7 @@ Public Module modScanner
             'save
             Send("[F1U" + QQ(930))
             replyStr = ReadS(2100, 30)
-            Return IIf(replyStr = "OK" & CR, True, False)
+            Return replyStr = "OK" & CR
         End Function
 
 #Region "その他 レガシィシステム"
@@ -1388,10 +1388,10 @@ Public Module modScanner
 
             Send("[F39" & QQ(64, 4) & QQ(32, 4) & QQ(2, 1))
             replyStr = ReadS(300, 30)
-            data.allText = replyStr.Trim({Chr(CInt(&HD))})
+            data.allText = replyStr.Trim({CR})
             If replyStr = Nothing Then Return False 'あきらめたもの
 
-            separatedStr = replyStr.Trim({Chr(CInt(&HD))}).Split(" ")
+            separatedStr = replyStr.Trim({CR}).Split(" ")
 
             ' The reply must split on single spaces into exactly 16 fields. CInt throws on a
             ' non-numeric field.
@@ -1438,7 +1438,7 @@ Public Module modScanner
                 'Rn=9310(固定値)
                 '_vvvvv=0X00000～0X000000FF(0～256)の範囲
                 '  電荷分蓄積時間:  大きいほど電荷はよく蓄積される
-                Send("[F1U" + QQ(9310) + QQ(CInt(flashTimeConstant), 5))
+                Send("[F1U" + QQ(9310) + QQ(flashTimeConstant, 5))
                 writeStr += "OK" & CR  'save(固定値)
             End If
 
@@ -1447,7 +1447,7 @@ Public Module modScanner
             '_vvvvv=0X00000～0X000000FF(0～256)の範囲
             '  電荷分蓄積時間: 大きいほど電荷はよく蓄積される
             If aimerTimeConstant >= 0 Then
-                Send("[F1U" + QQ(9311) + QQ(CInt(aimerTimeConstant), 5))
+                Send("[F1U" + QQ(9311) + QQ(aimerTimeConstant, 5))
                 writeStr += "OK" & CR  'save(固定値)
             End If
 
@@ -1461,7 +1461,7 @@ Public Module modScanner
             ' ・青という言葉に対応するのは照明光学系選択結果.
             ' ・１点非依存で設定する方向に調整する？
             If intensityRatio >= 0 Then
-                Send("[F1U" + QQ(9312) + QQ(CInt(intensityRatio), 5))
+                Send("[F1U" + QQ(9312) + QQ(intensityRatio, 5))
                 writeStr += "OK" & CR  'save(固定値)
             End If
 
@@ -1470,7 +1470,7 @@ Public Module modScanner
             '_vvvvv=0X00000～0X000000FF(0～256)の範囲
             '  Aimer時発光量.
             If aimerIntensity >= 0 Then
-                Send("[F1U" + QQ(9313) + QQ(CInt(aimerIntensity), 5))
+                Send("[F1U" + QQ(9313) + QQ(aimerIntensity, 5))
                 writeStr += "OK" & CR
             End If
 
@@ -1479,7 +1479,7 @@ Public Module modScanner
             '_vvvvv=0X00000～0X000000FF(0～256)の範囲
             '  Flash発光量. 
             If flashIntensity >= 0 Then
-                Send("[F1U" + QQ(9314) + QQ(CInt(flashIntensity), 5))
+                Send("[F1U" + QQ(9314) + QQ(flashIntensity, 5))
                 writeStr += "OK" & CR  'save(固定値)
             End If
 
@@ -1489,7 +1489,7 @@ Public Module modScanner
             ' The save (932) is sent before any reply is read, so the expected string holds one OK
             ' per value sent plus one for the save. For example, setting only the two intensities
             ' expects three OKs, and the match must be exact.
-            Return IIf(replyStr = writeStr, True, False)
+            Return replyStr = writeStr
 
             '===========================================================================
             '2008.06.06追加
