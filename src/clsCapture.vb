@@ -150,8 +150,8 @@ MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
     Public Function Shoot() As Boolean
 
         ''出力画像サイズを元に、イメージを用意する
-        SetupImageSize(New Size(Truncate(CDbl(Me.ShootOption.ShootArea.Width / Me.ShootOption.SubSample)), _
-                                Truncate(CDbl(Me.ShootOption.ShootArea.Height / Me.ShootOption.SubSample))))
+        SetupImageSize(New Size(Truncate(Me.ShootOption.ShootArea.Width / Me.ShootOption.SubSample), _
+                                Truncate(Me.ShootOption.ShootArea.Height / Me.ShootOption.SubSample)))
         Dim errMsg As String = ""
         Dim _ShootPrtBaudRate As Integer = 0
         Try
@@ -212,7 +212,7 @@ MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
             TimerStop()
             System.Threading.Thread.Sleep(0)
             ' ETB ends the transfer on every exit, whether it succeeded, failed or was cancelled.
-            COMWrite(Me.ShootPort, ChrW(&H17))
+            COMWrite(Me.ShootPort, gcom_ETB)
 
             Call Me.Clear_PortBuffer()
             If _ShootPrtBaudRate > 0 Then Me.ShootPort.BaudRate = _ShootPrtBaudRate
@@ -271,7 +271,7 @@ MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
         ''Create a command for the DE-1 application
         If Me.ShootOption.Flg_IsDE1Command Then
             'ESC[DE100600
-            shootRequest = Chr(&H1B)
+            shootRequest = gcom_ESC
 
             ' A trigger shot gets a longer timeout. MemoryOrder 0 to MEMORY_MAX_NUMBER picks a
             ' stored image, -1 sends the bare custom command, and anything else requests live
@@ -292,8 +292,8 @@ MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
         Else ''nsのコマンド
             ''ESC|1@OPTO,0000,0000,1279,0959,08,05,0,1,0,8,0,1,1,2,00,1234#{CR}
             ''The speed command is sent before the shoot command.
-            shootRequest = Chr(&H1B) & IIf(Me.ShootOption.IsFix, "{4", IIf(Me.ShootOption.HighSpeed, "{{", "(("))
-            shootRequest &= Chr(&HD)
+            shootRequest = gcom_ESC & IIf(Me.ShootOption.IsFix, "{4", IIf(Me.ShootOption.HighSpeed, "{{", "(("))
+            shootRequest &= gcom_CR
             shootRequest = shootRequest & "@OPTO" & ","
             shootRequest = shootRequest & Me.ShootOption.ShootArea.Left.ToString("0000") & ","
             shootRequest = shootRequest & Me.ShootOption.ShootArea.Top.ToString("0000") & ","
@@ -311,7 +311,7 @@ MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
             shootRequest = shootRequest & "0" & "," ''ハーフトーン 0:オリジン 1:ErrorDiffusion 2:Cleared
             shootRequest = shootRequest & IIf(Me.ShootOption.FlgBatchTrans, "1", "0")
             shootRequest = shootRequest & IIf(Me.ShootOption.IsFix, "," & Me.ShootOption.FixG.ToString("00") & "," & Me.ShootOption.FixS.ToString("0000"), "")
-            shootRequest = shootRequest & "#" & Chr(&HD)
+            shootRequest = shootRequest & "#" & gcom_CR
         End If
         COMWrite(Me.ShootPort, shootRequest) ''送信
         ''Wait for the transfer is completed.
@@ -338,7 +338,7 @@ MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                 ''Ascii キャラクタ
                 Dim asciiCharList() As Char = Array.ConvertAll(Of Byte, Char)(bufferWithImageInfo, New Converter(Of Byte, Char)(AddressOf ByteToChar))
                 Dim asciiInfo() As Char = New Char(84) {}
-                Array.ConstrainedCopy(asciiCharList, 7, asciiInfo, 0, 85)
+                Array.ConstrainedCopy(asciiCharList, LINE_HEADHER_LENGTH, asciiInfo, 0, 85)
                 Dim infoStr As String = ""
                 For i = 0 To 84
                     infoStr &= asciiInfo(i)
@@ -347,7 +347,7 @@ MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
             Case Asc("!"c) ''.bmp, .jpgファイル
                 ''ByteArrayを返す
                 Dim infoInBytes(IMAGE_INFO_LENGTH) As Byte
-                Array.ConstrainedCopy(bufferWithImageInfo, 7, infoInBytes, 0, IMAGE_INFO_LENGTH)
+                Array.ConstrainedCopy(bufferWithImageInfo, LINE_HEADHER_LENGTH, infoInBytes, 0, IMAGE_INFO_LENGTH)
                 Return infoInBytes ''{&H21&, &H42&, &H4D, ...
             Case Else  ''Unknown
                 Return ""
@@ -384,7 +384,7 @@ MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                         If Me.Cnt_PortNAK >= 2 Then Return (-2)
                         Me.Clear_PortBuffer()
                         RecBodyLength = -1 ''初期化
-                        COMWrite(Me.ShootPort, ChrW(&H15))
+                        COMWrite(Me.ShootPort, gcom_NAK)
                         System.Threading.Thread.Sleep(10)
                         Me.Cnt_PortNAK += 1
                     End If
@@ -397,7 +397,7 @@ MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                         Call TimerStart()
                     End If
                     ''バッファにRecBodyLengthが与えられていなければ
-                    If RecBodyLength = -1 AndAlso Me.PreviousReadBufferLength >= 7 Then
+                    If RecBodyLength = -1 AndAlso Me.PreviousReadBufferLength >= LINE_HEADHER_LENGTH Then
                         ' Header bytes 3 to 6 hold the body length, big-endian. For example, 00 00
                         ' 01 00 gives 256. The header is 7 bytes and the footer 3, of which the
                         ' first two are the checksum.
@@ -481,7 +481,7 @@ MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                 Call Me.Clear_readBuffer()
 
                 ' The line number is bytes 1 and 2 of the header, high byte times 256.
-                Dim lineNum As Short = recBodyArray(1) * IMAGE_INFO_LENGTH + recBodyArray(2) ''Current line number.
+                Dim lineNum As Short = recBodyArray(1) * 256 + recBodyArray(2) ''Current line number.
                 If lineNum >= 1 Then
                     ''受信したブロックの終わりまでのサイズとセット開始位置をImagePixelに格納
                     Array.ConstrainedCopy(recBodyArray, LINE_HEADHER_LENGTH, Me.ImagePixel, ImgPixelLength, RecBodyLength)
@@ -504,11 +504,11 @@ MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                 ''Check with image height
                 If lastLineNumber <= lineNum Then Exit Do
                 ''3行ずつ送ってくる場合に最終行の処理を行いつつも正常数以上は取得を停止。以降、部分データは捨てる
-                Call COMWrite(Me.ShootPort, ChrW(&H6))
+                Call COMWrite(Me.ShootPort, gcom_ACK)
             Loop
 
             ''転送を打ち切る（6で十分）
-            Call COMWrite(Me.ShootPort, ChrW(&H17))         ''{ETB}
+            Call COMWrite(Me.ShootPort, gcom_ETB)
 
             Select Case Info.FileFormat
                 Case ImgInf.FileFormatType.JPEG
@@ -545,7 +545,6 @@ MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
     ''R3 Direct Buffer
     Private Function GetR3BufferImgData() As Object
         ''R3 BufferDirect
-        Dim ret As Object = -1 ''コマンドの復帰コードは0x0以外に
 
         CommandSend(("[DD0" & QQ(272, -1)), Me.ShootPort)
 
@@ -586,11 +585,9 @@ MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
         Call Me.PicShow_SetImageData(Me.ShotImage)
         Application.DoEvents()
         Call Clear_readBuffer()
-        COMWrite(Me.ShootPort, ChrW(&H17))
+        COMWrite(Me.ShootPort, gcom_ETB)
 
-        ''*Return 0 as success code, which was set before return
-        ret = 0
-        Return ret
+        Return 0 ''Success !
     End Function
 
     ''' <summary>
