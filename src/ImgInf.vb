@@ -52,7 +52,7 @@ Public Structure ImgInf
                 IsNewFormat = True
                 ' Both setters keep a copy, so later changes to the caller's array do not reach
                 ' this header.
-                m_AllByte = DirectCast(CObj(value).clone(), Byte())
+                m_AllByte = DirectCast(value.Clone(), Byte())
             End If
         End Set
     End Property

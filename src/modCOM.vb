@@ -324,7 +324,6 @@ Module modCOM
                             , Optional ByVal endingProgressValue As Integer = -1 _
                             ) As String
 
-        Dim _i As Integer
         Dim FlgProgressBarInvoke As Boolean = (endingProgressValue >= 0)
 
         Dim prgPreValue As Integer = 0                              '开始的值
@@ -334,7 +333,7 @@ Module modCOM
         Dim result As Integer                                       '每一次的受信值，用与匹配keyword。
         Dim _rgbBuf(&H2000) As Byte                                 'Read的缓冲区
 
-        Dim iCNT = 0, resultString As String = "", readString As String = ""
+        Dim iCNT = 0, resultString As String = ""
 
         errNum = 0                                          '没有发生错误
 
